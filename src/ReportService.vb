@@ -272,7 +272,7 @@ Module ReportService
             chunkLength = 85
             position = 1
 
-            While position < Len(fullText)
+            While position <= Len(fullText)
                 chunkLength = 85
                 line = Mid(fullText, position, chunkLength)
 
