@@ -1,18 +1,11 @@
 Public Class ReportServiceTests
-    ''' <summary>
-    ''' A grid of 6 columns with its new-row line at the bottom, as FillReportGrid leaves it.
-    ''' </summary>
-    Private Function NewReportGrid() As DataGridView
-        Dim grid As New DataGridView()
-        grid.ColumnCount = 6
-        Return grid
-    End Function
-
     <Fact>
     Public Sub AddGridRows_SplitsEachGroupIntoLinesAboveTheLastRow()
-        Dim grid As DataGridView = NewReportGrid()
+        ' 6 columns with the new-row line at the bottom, as FillReportGrid leaves the grid.
+        Dim grid As New DataGridView()
+        grid.ColumnCount = 6
         Dim header As String = "H"
-        Dim text As String = New String("a"c, 170 - Len(header & StringResources.GetString(72328)) + 1)
+        Dim text As String = New String("a"c, 171 - Len(header & StringResources.GetString(72328)))
 
         ReportService.AddGridRows(text, "first", "1", grid, header)
         ReportService.AddGridRows("ab" & StringResources.GetString(23773) & "cd", "second", "2", grid, header)
