@@ -5,7 +5,8 @@ Public Class ReportServiceTests
         Dim grid As New DataGridView()
         grid.ColumnCount = 6
         Dim header As String = "H"
-        Dim text As String = New String("a"c, 171 - Len(header & StringResources.GetString(72328)))
+        Dim prefix As String = header & StringResources.GetString(72328)
+        Dim text As String = New String("a"c, 171 - Len(prefix))
 
         ReportService.AddGridRows(text, "first", "1", grid, header)
         ReportService.AddGridRows("ab" & StringResources.GetString(23773) & "cd", "second", "2", grid, header)
@@ -15,9 +16,9 @@ Public Class ReportServiceTests
         ' group and its first character is skipped.
         Assert.Equal(6, grid.Rows.Count)
         Assert.True(grid.Rows(5).IsNewRow)
-        Assert.Equal(header & StringResources.GetString(72328) & text, grid.Rows(0).Cells(1).Value & grid.Rows(1).Cells(1).Value & grid.Rows(2).Cells(1).Value)
+        Assert.Equal(prefix & text, grid.Rows(0).Cells(1).Value & grid.Rows(1).Cells(1).Value & grid.Rows(2).Cells(1).Value)
         Assert.Equal(85, CStr(grid.Rows(1).Cells(1).Value).Length)
-        Assert.Equal(header & StringResources.GetString(72328) & "ab", grid.Rows(3).Cells(1).Value)
+        Assert.Equal(prefix & "ab", grid.Rows(3).Cells(1).Value)
         Assert.Equal(Mid(StringResources.GetString(72323), 2) & "cd", grid.Rows(4).Cells(1).Value)
         Assert.Equal({"first", Nothing, Nothing, "second", Nothing}, Enumerable.Range(0, 5).Select(Function(i) grid.Rows(i).Cells(5).Value))
         Assert.Equal("second", grid.Rows(4).Cells(4).Value)
