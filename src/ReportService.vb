@@ -95,6 +95,7 @@ Module ReportService
         Dim reader As DataTableReader
         reader = connection.ConsultaBD_DataTableReader(StringResources.GetString(70157) & recordId)
         If reader.Read = True Then GetDescriptionById = reader(StringResources.GetString(70295))
+        reader.Close()
 
     End Function
 
@@ -142,7 +143,9 @@ Module ReportService
 
                 targetDb.GrabacionBD(sql)
             End If
+            settingsReader.Close()
         End If
+        recordReader.Close()
     End Sub
 
     ''' <summary>
@@ -228,7 +231,7 @@ Module ReportService
                     ' Flushes the previous group before the new one starts.
                     AddGridRows(groupText, currentGroup, groupValue, grid, groupLabel)
                     groupValue = reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(2912))
-                    currentGroup = reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(39184))
+                    currentGroup = rowGroup
                     currentKey = IIf(IsDBNull(reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469))) = True, "", reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469)))
                     ' Takes three characters starting at the second, e.g. "ABCDE" gives "BCD".
                     groupLabel = IIf(IsDBNull(reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469))), StringResources.GetString(4778), reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469))) & StringResources.GetString(3076) & Mid(IIf(IsDBNull(reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21482))), StringResources.GetString(72306), reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21482))), 2, 3)
