@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Fills a report grid with one group through ReportService.AddGridRows, then hides a panel
-''' through ReportService.ShowPanelIfMatch, printing what a form would show.
+''' through ReportService.HidePanelIfMatch, printing what a form would show.
 ''' </summary>
 Module Program
     Sub Main()
@@ -12,9 +12,9 @@ Module Program
         Next
 
         Dim panel As New Panel()
-        ReportService.ShowPanelIfMatch("plain text", panel)
+        ReportService.HidePanelIfMatch("plain text", panel)
         Console.WriteLine("Panel visible: " & panel.Visible)
-        ReportService.ShowPanelIfMatch("text with " & StringResources.GetString(25133), panel)
+        ReportService.HidePanelIfMatch("text with " & StringResources.GetString(25133), panel)
         Console.WriteLine("Panel visible: " & panel.Visible)
     End Sub
 End Module

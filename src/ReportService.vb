@@ -317,10 +317,9 @@ Module ReportService
     End Sub
 
     ''' <summary>
-    ''' Only ever hides the panel, when the text contains the resource string; it never makes it
-    ''' visible.
+    ''' Hides the panel when the text contains the resource string; it never makes it visible.
     ''' </summary>
-    Public Sub ShowPanelIfMatch(ByVal text As String, ByVal panel As Panel)
+    Public Sub HidePanelIfMatch(ByVal text As String, ByVal panel As Panel)
         If text.Contains(StringResources.GetString(25133)) Then
             panel.Visible = False
         End If

@@ -25,11 +25,11 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
-    Public Sub ShowPanelIfMatch_HidesThePanelOnlyWhenTheTextHoldsTheMatch()
+    Public Sub HidePanelIfMatch_HidesThePanelOnlyWhenTheTextHoldsTheMatch()
         Dim panel As New Panel()
-        ReportService.ShowPanelIfMatch("no match here", panel)
+        ReportService.HidePanelIfMatch("no match here", panel)
         Assert.True(panel.Visible)
-        ReportService.ShowPanelIfMatch("x" & StringResources.GetString(25133) & "y", panel)
+        ReportService.HidePanelIfMatch("x" & StringResources.GetString(25133) & "y", panel)
         Assert.False(panel.Visible)
     End Sub
 End Class
