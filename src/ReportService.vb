@@ -7,8 +7,7 @@ Module ReportService
     ''' </summary>
     Public Sub AssignNextNumber(ByVal connection As Utilidades.ConexionBD, ByRef recordId As Long, ByVal numberBox As TextBox)
 
-        Dim baseQuery As String = StringResources.GetString(69390)
-        Dim sql As String = baseQuery
+        Dim sql As String = StringResources.GetString(69390)
         Dim reader As DataTableReader
 
         reader = connection.ConsultaBD_DataTableReader(sql)
@@ -28,8 +27,7 @@ Module ReportService
 
         reader.Close()
 
-        baseQuery = StringResources.GetString(69537)
-        sql = baseQuery
+        sql = StringResources.GetString(69537)
 
         If LCase(connection._conexion.ConnectionString).Contains(StringResources.GetString(324)) Or LCase(connection._conexion.ConnectionString).Contains(StringResources.GetString(333)) Then
             sql = StringResources.GetString(69743)
@@ -162,7 +160,6 @@ Module ReportService
         Dim sql As String
         Dim currentGroup As String = ""
         Dim currentKey As String = ""
-        Dim extraFilter As String
         Dim groupText As String = ""
         Dim groupValue As String = ""
         Dim groupLabel As String = ""
@@ -179,7 +176,6 @@ Module ReportService
             dateFormat = StringResources.GetString(20953)
         End If
 
-        extraFilter = ""
         If applyFilter = True Then
             sql = StringResources.GetString(70811) & clientId & StringResources.GetString(71325) & SqlText(filterValue) & StringResources.GetString(2909)
         Else
@@ -199,7 +195,7 @@ Module ReportService
         sql = sql + StringResources.GetString(72026)
         adapter = New OleDbDataAdapter(sql, connection)
         reportData.Reset()
-        Dim filledRows As Integer = adapter.Fill(reportData, StringResources.GetString(72256))
+        adapter.Fill(reportData, StringResources.GetString(72256))
         grid.Rows.Clear()
 
         ' On an empty result the grid stays cleared and its columns are left as they were.
