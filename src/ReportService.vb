@@ -128,7 +128,7 @@ Module ReportService
                 Dim extraValue As String = ""
 
                 ' A non-empty settings value adds an extra column and value to the insert.
-                If IsDBNull(settingsReader(StringResources.GetString(70605))) = 0 Then
+                If IsDBNull(settingsReader(StringResources.GetString(70605))) = False Then
                     If settingsReader(StringResources.GetString(70605)).ToString.Length > 0 Then
                         extraColumn = StringResources.GetString(70636)
                         extraValue = StringResources.GetString(36249) & SqlText(settingsReader(StringResources.GetString(70605))) & StringResources.GetString(2909)
