@@ -228,7 +228,7 @@ Module ReportService
                     AddGridRows(groupText, currentGroup, groupValue, grid, groupLabel)
                     groupValue = reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(2912))
                     currentGroup = rowGroup
-                    currentKey = IIf(IsDBNull(reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469))) = True, "", reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469)))
+                    currentKey = rowKey
                     ' Takes three characters starting at the second, e.g. "ABCDE" gives "BCD".
                     groupLabel = IIf(IsDBNull(reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469))), StringResources.GetString(4778), reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21469))) & StringResources.GetString(3076) & Mid(IIf(IsDBNull(reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21482))), StringResources.GetString(72306), reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(21482))), 2, 3)
                     groupText = reportData.Tables(StringResources.GetString(72256)).Rows(rowIndex).Item(StringResources.GetString(72283))
